@@ -118,12 +118,12 @@ Public Class DTSL_AlgorithmicOrder
         End Try
     End Sub
 
-    Private Function GetQuote(cqg_insrument As CQG.CQGInstrument, price As Double) As CQG.CQGQuote
+    Private Function GetQuote(cqg_instrument As CQG.CQGInstrument, price As Double) As CQG.CQGQuote
         ' Bids are searched before asks, so a price present on both sides uses the bid volume.
         ' Nothing is returned when neither side quotes the price.
-        Dim quote As CQGQuote = cqg_insrument.DOMBids.ItemByPrice(price, True)
+        Dim quote As CQGQuote = cqg_instrument.DOMBids.ItemByPrice(price, True)
         If quote Is Nothing Then
-            quote = cqg_insrument.DOMAsks.ItemByPrice(price, True)
+            quote = cqg_instrument.DOMAsks.ItemByPrice(price, True)
         End If
         Return quote
     End Function
