@@ -1,5 +1,7 @@
 Namespace Global.CQGAlgorithmicOrderBuilder
 Public Module modAlgorithmicOrderHelper
-    Public Const GetAlgorithmicOrderNumberFormat As String = "\_000"
+    Public Function GetAlgorithmicOrderNumberFormat() As String
+        Return "\_000"
+    End Function
 End Module
 End Namespace
